@@ -1,0 +1,45 @@
+Imports System.IO
+Imports System.Text
+Imports Microsoft.Win32
+
+Module ErrorHandler
+
+
+    Public Sub WriteErrorLog(ByVal Msg As String, Optional ByVal isError As Boolean = False, _
+                             Optional ByVal Formname As String = "", Optional ByVal methodname As String = "", _
+                             Optional ByVal stoprun As Boolean = False)
+        Try
+            Dim strPath As String = System.Reflection.Assembly.GetExecutingAssembly.GetName.Name
+            Dim logPath As String = Registry.CurrentUser.OpenSubKey("Software\Evvevo", True) _
+                                    .GetValue("RPOS7PATH") & "\Binn\mpesa\logs\" & strPath & "_log.txt"
+            Dim _info As New System.IO.FileInfo(logPath)
+            _info.Directory.Create()
+            Res = "{""status"":""failed"",""message"":""" & Formname & " : " & Msg & """}"
+            MsgBox(Msg)
+            Using w As StreamWriter = New StreamWriter(File.Open(logPath, FileMode.Append, FileAccess.Write))
+                Dim exceptionMsg As New StringBuilder        ' append time date exception message
+                exceptionMsg.AppendLine("Date : " & My.Computer.Clock.LocalTime.ToString)
+                If isError Then
+                    exceptionMsg.AppendLine("Form/Module :" & Formname & vbNewLine & _
+                                            "Procedure/Function : " & methodname)
+                End If
+                exceptionMsg.AppendLine(Msg)
+                exceptionMsg.AppendLine("*********************************************************")
+                exceptionMsg.AppendLine()
+                w.WriteLine(exceptionMsg.ToString())
+            End Using
+
+            If isError Then
+                If IO.File.Exists(Application.StartupPath & "\showAlert.exe") Then
+                    Msg = """" & Msg & """"
+                    strPath = """" & strPath & """"
+                    Shell("""" & Application.StartupPath & "\showAlert.exe"" " & Msg & " " & strPath & " 1 1", AppWinStyle.MinimizedFocus)
+                End If
+            End If
+
+        Catch ex As Exception
+            MsgBox(ex.Message & vbNewLine & Msg)
+        End Try
+    End Sub
+
+End Module
