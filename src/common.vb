@@ -21,7 +21,7 @@ Module modApplicationPropertyInit_dotNet
     ''' Returns an empty string when the key or file is missing, and strips the padding.
     ''' </summary>
     Private Function readIniValue(iniPath As String, ByVal section As String, ByVal key As String) As String
-        Dim ret As New StringBuilder
+        Dim ret As New StringBuilder(255)
         ' Pads the buffer so its capacity is at least 255, and that capacity is passed as the size
         ' limit.
         ret.Append(Space(255))
@@ -44,8 +44,11 @@ Module modApplicationPropertyInit_dotNet
         Dim companyname As String = Trim(FileVersionInfo.GetVersionInfo(Reflection.Assembly.GetExecutingAssembly().Location).CompanyName)
         Select Case propProdName
             Case Is = "RPOS7"
+                objAP = CreateObject("RPOS7.ApplicationProperty")
             Case Is = "RPOS6", "RPOS6.5", "RPOS"
+                objAP = CreateObject("RPOS6.ApplicationProperty")
             Case Is = "DE", "DE6"
+                objAP = CreateObject("DE.ApplicationProperty")
         End Select
     End Sub
 
@@ -235,7 +238,11 @@ Public Class mpesaIntegrationClass
 
     End Function
     Public Function ConfigureDevice(ByVal RequestPhrase As String) As String
-
+        ' The counter's device is its M-Pesa terminal: configuring it again is InitPayConnect with
+        ' the saved configuration cleared.
+        Dim obj As JObject = JObject.Parse(RequestPhrase)
+        obj("IsConfigEdit") = "1"
+        Return InitPayConnect(obj.ToString())
     End Function
 
 

@@ -131,7 +131,7 @@ Module common_connection
     Public Function readIniValue(ByVal iniPath As String, ByVal section As String, ByVal key As String) As String
         Dim value As StringBuilder
         Dim lSize As Integer
-        value = New StringBuilder
+        value = New StringBuilder(255)
         value.Append(Space(255))
         lSize = value.Capacity
         If key.ToUpper() = "PASSWORD" Then
