@@ -203,6 +203,7 @@ Public Class paymentFrm
                 resObj("status") = "failed"
                 resObj("message") = resConten.SelectToken("message").ToString()
                 Res = resObj.ToString()
+                Me.Close()
                 Return
             End If
 
