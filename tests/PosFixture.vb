@@ -1,8 +1,14 @@
 Imports System.Data.SqlClient
 Imports System.Net
 Imports Microsoft.Win32
+Imports Newtonsoft.Json.Linq
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+<CollectionDefinition("POS")>
+Public Class PosCollection
+    Implements ICollectionFixture(Of PosFixture)
+End Class
 
 ' The POS around the library, as the tests see it: its install folder with localdata.ini, the
 ' SQL Server and gateway stand-ins on ports of their own, and the proxy that reaches the gateway.
@@ -33,17 +39,23 @@ Public Class PosFixture
     End Sub
 
     Private Sub Start(script As String, port As Integer, ParamArray args As String())
+        If Listening(port) Then Throw New InvalidOperationException("port " & port & " is taken: a stand-in of an earlier run still runs?")
         servers.Add(Process.Start(New ProcessStartInfo("python3", """" & script & """ " & port & " " & String.Join(" ", args.Select(Function(a) """" & a & """"))) With {.UseShellExecute = False}))
         For i = 1 To 50
-            Try
-                Using client As New Sockets.TcpClient("127.0.0.1", port)
-                    Return
-                End Using
-            Catch ex As Sockets.SocketException
-                Threading.Thread.Sleep(200)
-            End Try
+            If Listening(port) Then Return
+            Threading.Thread.Sleep(200)
         Next
     End Sub
+
+    Private Shared Function Listening(port As Integer) As Boolean
+        Try
+            Using client As New Sockets.TcpClient("127.0.0.1", port)
+                Return True
+            End Using
+        Catch ex As Sockets.SocketException
+            Return False
+        End Try
+    End Function
 
     ' Reads or writes the POS database as the POS and its other programs do.
     Public Function Query(sql As String) As DataTable
@@ -61,6 +73,29 @@ Public Class PosFixture
         Next
     End Sub
 
+    ' The POS's requests, as JSON.
+    Public Shared Function Request(counter As String, Optional edit As String = "0") As String
+        Return New JObject From {{"IntegrationType", "MPESA"}, {"CounterName", counter}, {"MacID", "00-1A-2B-3C-4D-5E"},
+            {"ProductName", "RPOS7"}, {"IsServer", "true"}, {"IsOffline", "false"}, {"IsConfigEdit", edit}}.ToString()
+    End Function
+
+    Public Shared Function Payment(counter As String, amount As String, Optional type As String = "wallet") As String
+        Return New JObject From {{"TxnType", type}, {"Amount", amount}, {"CounterName", counter}, {"ProductName", "RPOS7"},
+            {"IsServer", "true"}, {"IsOffline", "false"}, {"Contact", ""}}.ToString()
+    End Function
+
+    ' The shop's owner fills Terminal Configuration in and clicks Configure.
+    Public Shared Sub Configure(screen As Form, Optional password As String = SpPassword)
+        PosSession.Fill(screen, "txtMID", MerchantId, "txtSPID", SpId, "txtSPPWD", password)
+        PosSession.Click(screen, "config")
+    End Sub
+
+    ' A counter set up through InitPayConnect, its till licensed for the M-Pesa add-on or not.
+    Public Sub ConfigureCounter(counter As String, licensed As Boolean)
+        If licensed Then Query("insert into med_addon_lic_user_dtl (user_name, prod_code, active) values ('" & counter & "', 714, 1)")
+        Call New PosSession().Expect("TerminalConfig", Sub(f) Configure(f)).Run(Function(p) p.InitPayConnect(Request(counter)))
+    End Sub
+
     ' The customer approves the pending request of a phone number on the phone.
     Public Function Approve(msisdn As String, Optional delay As Integer = 0) As String
         Dim request = WebRequest.Create("http://127.0.0.1:" & GatewayPort & "/phone/approve?msisdn=" & msisdn & "&delay=" & delay)
@@ -68,7 +103,7 @@ Public Class PosFixture
         request.Proxy = Nothing
         request.ContentLength = 0
         Using answer = request.GetResponse(), reader As New IO.StreamReader(answer.GetResponseStream())
-            Return Newtonsoft.Json.Linq.JObject.Parse(reader.ReadToEnd())("mpesa_trans_id").ToString()
+            Return JObject.Parse(reader.ReadToEnd())("mpesa_trans_id").ToString()
         End Using
     End Function
 

@@ -4,6 +4,7 @@
 Public Class PosSession
     Public ReadOnly Messages As New List(Of String)
     ReadOnly steps As New Queue(Of KeyValuePair(Of String, Action(Of Form)))
+    Dim acting As Boolean
 
     Public Function Expect(screen As String, act As Action(Of Form)) As PosSession
         steps.Enqueue(New KeyValuePair(Of String, Action(Of Form))(screen, act))
@@ -33,9 +34,15 @@ Public Class PosSession
         If box IsNot Nothing Then
             Messages.Add(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box))
             box.Close()
-        ElseIf steps.Count > 0 AndAlso open.Any(Function(f) f.Name = steps.Peek().Key) Then
+        ElseIf Not acting AndAlso steps.Count > 0 AndAlso open.Any(Function(f) f.Name = steps.Peek().Key) Then
+            ' Posted, not called, so that a message box it opens is closed by the next tick.
             Dim [step] = steps.Dequeue()
-            [step].Value.Invoke(open.Last(Function(f) f.Name = [step].Key))
+            Dim screen = open.Last(Function(f) f.Name = [step].Key)
+            acting = True
+            screen.BeginInvoke(New Action(Sub()
+                                              [step].Value.Invoke(screen)
+                                              acting = False
+                                          End Sub))
         End If
     End Sub
 
