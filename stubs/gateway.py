@@ -1,10 +1,12 @@
 #!/usr/bin/env python3
 """Stand-in for the M-Pesa payment gateway (pos-payment-qa.example), reached through the
 http_proxy setting so that the library's URLs stay as they are. It knows one merchant, given at
-its start, registers the merchant's tills, takes payment requests, cancels pending ones, and
-stands in for the customer's phone: POST http://127.0.0.1:PORT/phone/approve?msisdn=NUMBER
-approves that number's pending request and delivers the gateway's callback (after &delay=SECONDS,
-0 by default) into MPESA_PROCESS_QUEUE of the POS database (the SQL Server stand-in's SQLite file).
+its start, registers the merchant's tills, takes payment requests and cancels pending ones, with
+its callback for each (MPQ_STATUS CANCELLED). It also stands in for the customer's phone:
+POST http://127.0.0.1:PORT/phone/approve?msisdn=NUMBER approves that number's pending request
+and delivers the gateway's callback (after &delay=SECONDS, 0 by default) into
+MPESA_PROCESS_QUEUE of the POS database (the SQL Server stand-in's SQLite file). Its tokens and
+requests live as long as it runs.
 Usage: gateway.py PORT POS_DATABASE_FILE MERCHANT_ID SP_ID SP_PASSWORD"""
 import base64
 import hashlib
@@ -64,15 +66,16 @@ def cancel_transaction(request_id, token):
     if request['transaction_status'] == 'cancelled':
         return {'msg': 'Transaction request %s was already cancelled' % request_id}
     request['transaction_status'] = 'cancelled'
+    deliver_callback(request, 'CANCELLED')
     return {'msg': 'Transaction request %s was pending and is cancelled' % request_id}
 
 
-def deliver_callback(request):
+def deliver_callback(request, status):
     callback = {'id': request['id'], 'msisdn': request['msisdn'], 'trans_amount': request['trans_amount'],
-                'mpesa_trans_id': request['mpesa_trans_id'], 'transaction_status': 'approved'}
+                'mpesa_trans_id': request.get('mpesa_trans_id', ''), 'transaction_status': request['transaction_status']}
     with sqlite3.connect(DATABASE, timeout=30) as db:
-        db.execute("update MPESA_PROCESS_QUEUE set MPQ_STATUS = 'COMPLETED', MPQ_JSON_MSG = ? where MPQ_NS_ID = ?",
-                   (json.dumps(callback), request['id']))
+        db.execute("update MPESA_PROCESS_QUEUE set MPQ_STATUS = ?, MPQ_JSON_MSG = ? where MPQ_NS_ID = ?",
+                   (status, json.dumps(callback), request['id']))
 
 
 def approve(query):
@@ -83,7 +86,7 @@ def approve(query):
     request = pending[-1]
     request['transaction_status'] = 'approved'
     request['mpesa_trans_id'] = ''.join(random.choice(string.ascii_uppercase + string.digits) for _ in range(10))
-    threading.Timer(float(query.get('delay', ['0'])[0]), deliver_callback, [request]).start()
+    threading.Timer(float(query.get('delay', ['0'])[0]), deliver_callback, [request, 'COMPLETED']).start()
     return {'id': request['id'], 'mpesa_trans_id': request['mpesa_trans_id']}
 
 
