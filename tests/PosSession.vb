@@ -23,7 +23,7 @@ Public Class PosSession
             End Sub)
         pos.SetApartmentState(Threading.ApartmentState.STA)
         pos.Start()
-        Assert.True(pos.Join(TimeSpan.FromSeconds(120)), "the call did not return")
+        Assert.True(pos.Join(TimeSpan.FromSeconds(60)), "the call did not return")
         Assert.True(steps.Count = 0, result & String.Join(" | ", Messages))
         Return result
     End Function
