@@ -72,11 +72,7 @@ Public Class JobTests
     Public Sub ApprovedPaymentAnswersThePosWithTheMpesaReceipt()
         pos.ConfigureCounter("TILL1", licensed:=True)
         Dim receipt As String = Nothing
-        Dim answer = JObject.Parse(New PosSession().Expect("paymentFrm",
-            Sub(f)
-                PosSession.Fill(f, "phText", "254711000001")
-                PosSession.Click(f, "Button1")
-            End Sub).Expect("paymentFrm", Sub(f) receipt = pos.Approve("254711000001")).Run(Function(p) p.PerformTransaction(PosFixture.Payment("TILL1", "250"))))
+        Dim answer = JObject.Parse(New PosSession().Expect("paymentFrm", Sub(f) PosFixture.Submit(f, "254711000001")).Expect("paymentFrm", Sub(f) receipt = pos.Approve("254711000001")).Run(Function(p) p.PerformTransaction(PosFixture.Payment("TILL1", "250"))))
 
         Assert.Equal({"success", "100", "MPESA", receipt, "254711000001", "250"}, {"status", "statusCode", "PaymentType", "TxnId", "PhNo", "Amount"}.Select(Function(k) answer(k).ToString()))
         Assert.Equal({"MPESA " & receipt, "wallet req_" & receipt}, pos.Query("select MDTH_PAY_TYPE || ' ' || MDTH_TXNID from MED_DIGITAL_TRAN_HISTORY order by MDTH_PAY_TYPE").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString()))
@@ -85,11 +81,7 @@ Public Class JobTests
     <Fact>
     Public Sub CancelWhileWaitingCancelsThePendingRequest()
         pos.ConfigureCounter("TILL1", licensed:=True)
-        Dim answer = New PosSession().Expect("paymentFrm",
-            Sub(f)
-                PosSession.Fill(f, "phText", "254711000002")
-                PosSession.Click(f, "Button1")
-            End Sub).Expect("paymentFrm", Sub(f) PosSession.Click(f, "Button2")).Run(Function(p) p.PerformTransaction(PosFixture.Payment("TILL1", "80")))
+        Dim answer = New PosSession().Expect("paymentFrm", Sub(f) PosFixture.Submit(f, "254711000002")).Expect("paymentFrm", Sub(f) PosSession.Click(f, "Button2")).Run(Function(p) p.PerformTransaction(PosFixture.Payment("TILL1", "80")))
 
         Assert.Equal("payment cancelled by user", JObject.Parse(answer)("message").ToString())
         Assert.Throws(Of Net.WebException)(Sub() pos.Approve("254711000002"))
@@ -98,11 +90,7 @@ Public Class JobTests
     <Fact>
     Public Sub UnansweredPaymentTimesOutAndIsCancelledAtTheGateway()
         pos.ConfigureCounter("TILL1", licensed:=True)
-        Dim answer = JObject.Parse(New PosSession().Expect("paymentFrm",
-            Sub(f)
-                PosSession.Fill(f, "phText", "254711000003")
-                PosSession.Click(f, "Button1")
-            End Sub).Run(Function(p) p.PerformTransaction(PosFixture.Payment("TILL1", "90"))))
+        Dim answer = JObject.Parse(New PosSession().Expect("paymentFrm", Sub(f) PosFixture.Submit(f, "254711000003")).Run(Function(p) p.PerformTransaction(PosFixture.Payment("TILL1", "90"))))
 
         Assert.Equal({"failed", "101"}, {answer("status").ToString(), answer("statusCode").ToString()})
         Assert.Contains("pending", answer("message").ToString())

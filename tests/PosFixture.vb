@@ -21,6 +21,7 @@ Public Class PosFixture
     Public ReadOnly Settings As New Dictionary(Of String, String) From {
         {"username", "sa"}, {"pwassword", "Pos@2026"}, {"datasourcename", "127.0.0.1," & SqlPort},
         {"sqltype", "sqlserver"}, {"instype", "server"}, {"clientdatasourcename", "127.0.0.1," & SqlPort}}
+    Public Shared ReadOnly Stubs As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs"))
     ReadOnly servers As New List(Of Process)
     ReadOnly previousPath As Object
 
@@ -31,9 +32,8 @@ Public Class PosFixture
         Dim key = Registry.CurrentUser.CreateSubKey("Software\Evvevo")
         previousPath = key.GetValue("RPOS7PATH")
         key.SetValue("RPOS7PATH", Folder)
-        Dim stubs = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs"))
-        Start(IO.Path.Combine(stubs, "sqlserver.py"), SqlPort, Folder)
-        Start(IO.Path.Combine(stubs, "gateway.py"), GatewayPort, IO.Path.Combine(Folder, "RPOS7.db"), MerchantId, SpId, SpPassword)
+        Start(IO.Path.Combine(Stubs, "sqlserver.py"), SqlPort, Folder)
+        Start(IO.Path.Combine(Stubs, "gateway.py"), GatewayPort, IO.Path.Combine(Folder, "RPOS7.db"), MerchantId, SpId, SpPassword)
         WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & GatewayPort)
         Query("select 1")
     End Sub
@@ -88,6 +88,12 @@ Public Class PosFixture
     Public Shared Sub Configure(screen As Form, Optional password As String = SpPassword)
         PosSession.Fill(screen, "txtMID", MerchantId, "txtSPID", SpId, "txtSPPWD", password)
         PosSession.Click(screen, "config")
+    End Sub
+
+    ' The cashier types the customer's phone number in the payment screen and submits it.
+    Public Shared Sub Submit(screen As Form, phone As String)
+        PosSession.Fill(screen, "phText", phone)
+        PosSession.Click(screen, "Button1")
     End Sub
 
     ' A counter set up through InitPayConnect, its till licensed for the M-Pesa add-on or not.

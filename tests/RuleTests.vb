@@ -39,11 +39,7 @@ Public Class RuleTests
     <Fact>
     Public Sub GatewayRefusesThePaymentsOfAnUnlicensedTill()
         pos.ConfigureCounter("TILL1", licensed:=False)
-        Dim answer = JObject.Parse(New PosSession().Expect("paymentFrm",
-            Sub(f)
-                PosSession.Fill(f, "phText", "254711000004")
-                PosSession.Click(f, "Button1")
-            End Sub).Run(Function(p) p.PerformTransaction(PosFixture.Payment("TILL1", "60"))))
+        Dim answer = JObject.Parse(New PosSession().Expect("paymentFrm", Sub(f) PosFixture.Submit(f, "254711000004")).Run(Function(p) p.PerformTransaction(PosFixture.Payment("TILL1", "60"))))
         Assert.Equal("failed", answer("status").ToString())
         Assert.Equal("Invalid auth token for this merchant", answer("message").ToString())
         Assert.Equal(0, pos.Query("select * from MPESA_PROCESS_QUEUE").Rows.Count)
@@ -54,11 +50,7 @@ Public Class RuleTests
         pos.ConfigureCounter("TILL1", licensed:=True)
         Dim receipt As String = Nothing
         Dim session As New PosSession
-        Dim answer = JObject.Parse(session.Expect("paymentFrm",
-            Sub(f)
-                PosSession.Fill(f, "phText", "254711000005")
-                PosSession.Click(f, "Button1")
-            End Sub).Expect("paymentFrm",
+        Dim answer = JObject.Parse(session.Expect("paymentFrm", Sub(f) PosFixture.Submit(f, "254711000005")).Expect("paymentFrm",
             Sub(f)
                 receipt = pos.Approve("254711000005", delay:=3)
                 PosSession.Click(f, "Button2")
@@ -71,17 +63,13 @@ Public Class RuleTests
     Public Sub TimeOutKeepsWaitingWhenTheGatewayMayNotCancel()
         pos.ConfigureCounter("TILL1", licensed:=True)
         Dim receipt As String = Nothing
-        Dim answer = JObject.Parse(New PosSession().Expect("paymentFrm",
-            Sub(f)
-                PosSession.Fill(f, "phText", "254711000006")
-                PosSession.Click(f, "Button1")
-            End Sub).Expect("paymentFrm", Sub(f) receipt = pos.Approve("254711000006", delay:=30)).Run(Function(p) p.PerformTransaction(PosFixture.Payment("TILL1", "75"))))
+        Dim answer = JObject.Parse(New PosSession().Expect("paymentFrm", Sub(f) PosFixture.Submit(f, "254711000006")).Expect("paymentFrm", Sub(f) receipt = pos.Approve("254711000006", delay:=30)).Run(Function(p) p.PerformTransaction(PosFixture.Payment("TILL1", "75"))))
         Assert.Equal({"success", receipt}, {answer("status").ToString(), answer("TxnId").ToString()})
     End Sub
 
     <Fact>
     Public Sub SettingsDecipherToWhatThePosWrote()
-        Dim ini = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "pos", "localdata.ini")).Replace("/", "\")
+        Dim ini = IO.Path.Combine(PosFixture.Stubs, "pos", "localdata.ini").Replace("/", "\")
         Dim read = Function(key As String) ModEncrypt.fndecript(common_connection.readIniValue(ini, "LOCAL", key)).ToString()
         Assert.Equal({"sa", "Pos@2026", "127.0.0.1,14330", "sqlserver", "server", "127.0.0.1,14330"},
                      {"username", "password", "datasourcename", "sqltype", "instype", "clientdatasourcename"}.Select(read))
