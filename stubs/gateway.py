@@ -27,7 +27,7 @@ transactions = {}  # id -> request, with its status: pending, approved, cancelle
 lock = threading.Lock()
 
 
-def register(body, token):
+def register(body):
     stamp = body.get('req_time_stamp') or ''
     expected = base64.b64encode(hashlib.sha256((SP_ID + SP_PASSWORD + stamp).encode()).digest()).decode()
     if body.get('organization_short_code') != MERCHANT_ID or body.get('sp_id') != SP_ID \
@@ -108,7 +108,7 @@ class Gateway(BaseHTTPRequestHandler):
         token = self.headers.get('X-Mpesa-AuthToken') or ''
         with lock:
             if self.command == 'POST' and url.path == '/payments/mpesa/register':
-                return self.answer(200, register(json.loads(text), token))
+                return self.answer(200, register(json.loads(text)))
             if self.command == 'POST' and url.path == '/payments/mpesa/requestTransaction':
                 return self.answer(200, request_transaction(json.loads(text), token))
             if self.command == 'DELETE' and url.path.startswith('/payments/mpesa/cancelTransaction/'):

@@ -35,7 +35,7 @@ def done(status, command, rows):
 def open_database(folder, name):
     path = os.path.join(folder, name + '.db')
     with creating:
-        db = sqlite3.connect(path, isolation_level=None, timeout=30, check_same_thread=False)
+        db = sqlite3.connect(path, isolation_level=None, timeout=30)
         if not db.execute("select 1 from sqlite_master").fetchone():
             for schema in SCHEMAS:
                 with open(schema) as f:

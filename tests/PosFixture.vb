@@ -18,7 +18,7 @@ Public Class PosFixture
     Public Const MerchantId As String = "600200", SpId As String = "SP600200", SpPassword As String = "Test#Pwd1"
     Const SqlPort As Integer = 14331, GatewayPort As Integer = 18081
     Public ReadOnly Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "mpesa-tests-" & Process.GetCurrentProcess().Id)
-    Public ReadOnly Settings As New Dictionary(Of String, String) From {
+    ReadOnly Settings As New Dictionary(Of String, String) From {
         {"username", "sa"}, {"pwassword", "Pos@2026"}, {"datasourcename", "127.0.0.1," & SqlPort},
         {"sqltype", "sqlserver"}, {"instype", "server"}, {"clientdatasourcename", "127.0.0.1," & SqlPort}}
     Public Shared ReadOnly Stubs As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs"))
