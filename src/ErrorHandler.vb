@@ -9,12 +9,14 @@ Module ErrorHandler
                              Optional ByVal Formname As String = "", Optional ByVal methodname As String = "", _
                              Optional ByVal stoprun As Boolean = False)
         Try
+            Res = "{""status"":""failed"",""message"":" & Newtonsoft.Json.JsonConvert.ToString(Formname & " : " & Msg) & "}"
             Dim strPath As String = System.Reflection.Assembly.GetExecutingAssembly.GetName.Name
-            Dim logPath As String = Registry.CurrentUser.OpenSubKey("Software\Evvevo", True) _
-                                    .GetValue("RPOS7PATH") & "\Binn\mpesa\logs\" & strPath & "_log.txt"
+            Dim logPath As String
+            Using regKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Evvevo", True)
+                logPath = regKey.GetValue("RPOS7PATH") & "\Binn\mpesa\logs\" & strPath & "_log.txt"
+            End Using
             Dim _info As New System.IO.FileInfo(logPath)
             _info.Directory.Create()
-            Res = "{""status"":""failed"",""message"":""" & Formname & " : " & Msg & """}"
             MsgBox(Msg)
             Using w As StreamWriter = New StreamWriter(File.Open(logPath, FileMode.Append, FileAccess.Write))
                 Dim exceptionMsg As New StringBuilder        ' append time date exception message

@@ -28,18 +28,10 @@ Public Class TerminalConfig
             Dim inner As New JObject
             outer = JObject.FromObject(mpesaRegisterObj)
 
-            Dim functionUrl As String = "http://pos-payment-qa.example/payments/mpesa/register"
+            Dim functionUrl As String = "https://pos-payment-qa.example/payments/mpesa/register"
             Dim constring1 As New classConnection(commonFn.PrdName)
 
             Dim responseStr As String = commonFn.WRequest(functionUrl, outer.ToString, "", "")
-            Dim response As JObject = Nothing
-            response = JObject.Parse(responseStr)
-            Dim terminal As JArray = Nothing
-            terminal = JArray.Parse(response.SelectToken("till_names").ToString)
-
-            dtRes.Rows.Clear()
-            dtRes = constring.GetDataTable("select MPID_COUNTER_NAME as user_name from mpesa_intg_dtl", Nothing)
-
             If responseStr Is Nothing Then
                 jsonBody("status") = "failed"
                 jsonBody("message") = "Configuration Failed!"
@@ -49,6 +41,13 @@ Public Class TerminalConfig
                 Me.Close()
                 Return
             End If
+            Dim response As JObject = Nothing
+            response = JObject.Parse(responseStr)
+            Dim terminal As JArray = Nothing
+            terminal = JArray.Parse(If(response.SelectToken("till_names"), New JArray).ToString)
+
+            dtRes.Rows.Clear()
+            dtRes = constring.GetDataTable("select MPID_COUNTER_NAME as user_name from mpesa_intg_dtl", Nothing)
 
             If CStr(response.SelectToken("code")) = "0" Then
                 For i = 0 To terminal.Count - 1
@@ -57,7 +56,7 @@ Public Class TerminalConfig
                         str1 = object1("auth_token").ToString
                     End If
 
-                    If (From s In dtRes Select New With {.Name = s.Field(Of String)("user_name")}).Any(Function(s) s.Name = object1("till_name").ToString.ToUpper) And object1("till_name").ToString.ToUpper <> commonFn.cntrName.ToUpper Then
+                    If (From s In dtRes Select New With {.Name = s.Field(Of String)("user_name")}).Any(Function(s) UCase(s.Name) = object1("till_name").ToString.ToUpper) And object1("till_name").ToString.ToUpper <> commonFn.cntrName.ToUpper Then
                         constring1.ExecuteQryUHE("update MPESA_INTG_DTL set MPID_AUTH_TOKEN = '" + SqlText(object1("auth_token").ToString) + "' where MPID_COUNTER_NAME = '" + SqlText(object1("till_name").ToString) + "'", True)
                     Else
                         If (object1("till_name").ToString.ToUpper <> commonFn.cntrName.ToUpper) Then

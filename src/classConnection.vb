@@ -38,7 +38,7 @@ Class classConnection
             Dim SQLCOM
             ' The provider is chosen again on every call by decrypting the "sqltype" setting.
             ' "localdb", in any case, selects OleDb and any other value selects SqlClient.
-            If fndecript(getLocalData("sqltype", "LOCAL"), "ENCRYPTION_KEY").ToString.ToLower = "localdb" Then
+            If fndecript(getLocalData("sqltype", "LOCAL")).ToString.ToLower = "localdb" Then
                 SQLCOM = New OleDbCommand(strQry, SQLCONN)
             Else
                 SQLCOM = New SqlCommand(strQry, SQLCONN)
@@ -75,7 +75,7 @@ Class classConnection
         Try
             If SQLCONN.State = ConnectionState.Closed Then SQLCONN.Open()
             Dim SQLCOM
-            If fndecript(getLocalData("sqltype", "LOCAL"), "ENCRYPTION_KEY").ToString.ToLower = "localdb" Then
+            If fndecript(getLocalData("sqltype", "LOCAL")).ToString.ToLower = "localdb" Then
                 SQLCOM = New OleDbCommand(strQry, SQLCONN)
             Else
                 SQLCOM = New SqlCommand(strQry, SQLCONN)
@@ -103,7 +103,7 @@ Class classConnection
         Try
             If SQLCONN.State = ConnectionState.Closed Then SQLCONN.Open()
             Dim SQLCOM
-            If fndecript(getLocalData("sqltype", "LOCAL"), "ENCRYPTION_KEY").ToString.ToLower = "localdb" Then
+            If fndecript(getLocalData("sqltype", "LOCAL")).ToString.ToLower = "localdb" Then
                 SQLCOM = New OleDbCommand(strQry, SQLCONN)
             Else
                 SQLCOM = New SqlCommand(strQry, SQLCONN)
@@ -136,15 +136,15 @@ Class classConnection
 
 
     ''' <summary>
-    ''' On success the connection is left open. Returns Nothing on failure, so callers must check
-    ''' before using the table.
+    ''' On success the connection is closed, unless a transaction is passed. Returns Nothing on
+    ''' failure, so callers must check before using the table.
     ''' </summary>
     Friend Function GetDataTable(ByVal strQry As String, Optional ByVal trans As Object = Nothing) As DataTable
         Dim dt As DataTable
         Dim SQLCMD As Object
         Dim SQLDA As Object = Nothing
         Try
-            If fndecript(getLocalData("sqltype", "LOCAL"), "ENCRYPTION_KEY").ToString.ToLower = "localdb" Then
+            If fndecript(getLocalData("sqltype", "LOCAL")).ToString.ToLower = "localdb" Then
                 If SQLCONN.State = ConnectionState.Closed Then
                     SQLCONN.Open()
                 End If
@@ -166,6 +166,7 @@ Class classConnection
             dt = New DataTable
             SQLDA.SelectCommand = SQLCMD
             SQLDA.Fill(dt)
+            If trans Is Nothing Then SQLCONN.Close()
             Return dt
         Catch ex As Exception
             WriteErrorLog(ex.Message, True, "clsConnection", "GetDataTable Function", True)
@@ -178,8 +179,8 @@ Class classConnection
         Try
             If SQLCONN.State = ConnectionState.Closed Then SQLCONN.Open()
             Dim SQLCOM
-            If fndecript(getLocalData("sqltype", "LOCAL"), "ENCRYPTION_KEY").ToString.ToLower = "localdb" Then
-                SQLCOM = New OleDbCommand(SQLCONN)
+            If fndecript(getLocalData("sqltype", "LOCAL")).ToString.ToLower = "localdb" Then
+                SQLCOM = New OleDbCommand("", SQLCONN)
             Else
                 SQLCOM = New SqlCommand()
                 SQLCOM.Connection = SQLCONN
@@ -193,21 +194,24 @@ Class classConnection
             ' changing a Dictionary while enumerating its Keys throws.
             Dim PropertyNames As List(Of [String]) = New List(Of [String])(output.Keys)
             For Each pair As KeyValuePair(Of String, String) In param
-                ' Every input value is sent as SqlDbType.Int, so each string must convert to an
-                ' integer.
-                SQLCOM.Parameters.Add(pair.Key, SqlDbType.Int).value = pair.Value
+                ' Every input value is sent as an Int32 (SqlDbType.Int), so each string must convert to
+                ' an integer.
+                SQLCOM.Parameters.AddWithValue(pair.Key, pair.Value).DbType = DbType.Int32
             Next
 
             For Each pair As KeyValuePair(Of String, String) In output
-                ' Each output parameter is declared as NVarChar(200).
-                Dim parm As New SqlParameter(pair.Key, SqlDbType.NVarChar, 200)
+                ' Each output parameter is a string of up to 200 characters (NVarChar(200)).
+                Dim parm = SQLCOM.CreateParameter()
+                parm.ParameterName = pair.Key
+                parm.DbType = DbType.String
+                parm.Size = 200
                 parm.Direction = ParameterDirection.Output
                 SQLCOM.Parameters.Add(parm)
             Next
             SQLCOM.ExecuteNonQuery()
 
             For Each PropertyName As [String] In PropertyNames
-                output(PropertyName) = SQLCOM.Parameters.Item(SQLCOM.Parameters.Count - 1).Value
+                output(PropertyName) = SQLCOM.Parameters.Item(PropertyName).Value
             Next
 
             Exit Sub
@@ -313,7 +317,7 @@ Class classConnection
     ''' </summary>
     Function getCommand() As Object
         Dim SQLCMD As Object
-        If fndecript(getLocalData("sqltype", "LOCAL"), "ENCRYPTION_KEY").ToString.ToLower = "localdb" Then
+        If fndecript(getLocalData("sqltype", "LOCAL")).ToString.ToLower = "localdb" Then
             SQLCMD = New OleDbCommand
         Else
             SQLCMD = New SqlCommand

@@ -93,6 +93,7 @@ Module modApplicationPropertyInit_dotNet
                 authFilePath = regKey.GetValue("DEPATH") & "\auth.cfg"
             End If
         End If
+        If regKey IsNot Nothing Then regKey.Close()
 
         If System.IO.File.Exists(authFilePath) Then
             DealerId = readIniValue(authFilePath, "DEALER", "DealerId")

@@ -14,8 +14,8 @@ Module commonFn
     <System.Runtime.InteropServices.DllImport("wininet",
                                  CharSet:=System.Runtime.InteropServices.CharSet.Ansi,
                                  SetLastError:=True)>
-    Private Function InternetGetConnectedState(ByRef dwFlags As Long, ByVal dwReserved As Long) _
-    As Long
+    Private Function InternetGetConnectedState(ByRef dwFlags As Integer, ByVal dwReserved As Integer) _
+    As Integer
     End Function
 
     Public Property Res As String
@@ -41,8 +41,8 @@ Module commonFn
     Public ns_id As String
 
     Function IsInternetOn() As Boolean
-        Dim Description As Long
-        If InternetGetConnectedState(Description, 0&) = 1 Then
+        Dim Description As Integer
+        If InternetGetConnectedState(Description, 0) = 1 Then
             IsInternetOn = True
         Else
             IsInternetOn = False
@@ -97,7 +97,6 @@ Module commonFn
 
     Public Function CurrTimeStamp() As Date
         Dim myDateTime As DateTime = DateTime.ParseExact(DateTime.UtcNow.ToString("yyyyMMddHHmmss"), "yyyyMMddHHmmss", Nothing)
-        MsgBox(String.Format("{0:yyyyMMddhhmmss}", DateTime.UtcNow))
         Return myDateTime
     End Function
 
@@ -123,15 +122,15 @@ Module commonFn
 
             stream.Close()
 
-            Dim hwresponses As System.Net.HttpWebResponse = hwrequest.GetResponse
-            stream = hwresponses.GetResponseStream()
+            Using hwresponses As System.Net.HttpWebResponse = hwrequest.GetResponse
+                stream = hwresponses.GetResponseStream()
 
-            Dim reader As StreamReader = New StreamReader(stream)
-            responseData = reader.ReadToEnd()
+                Dim reader As StreamReader = New StreamReader(stream)
+                responseData = reader.ReadToEnd()
 
-            reader.Close()
-            stream.Close()
-            hwresponses.Close()
+                reader.Close()
+                stream.Close()
+            End Using
             Return responseData
 
         Catch ex As Exception

@@ -104,6 +104,7 @@ Module common_connection
                 iniPath = regkey.GetValue("DEPATH") & "\localdata.ini"
             End If
         End If
+        If Not regkey Is Nothing Then regkey.Close()
 
         If IO.File.Exists(iniPath) Then
             sql_username = fndecript(readIniValue(iniPath, "LOCAL", "username"))

@@ -24,7 +24,7 @@ Public Class paymentFrm
             End If
             rs = connection.GetDataTable("select MPQ_JSON_MSG from MPESA_PROCESS_QUEUE where MPQ_STATUS = 'COMPLETED' and MPQ_MOBILE_NO = '" & SqlText(phText.Text) & "' and MPQ_NS_ID = '" & SqlText(ns_id) & "'", Nothing)
             timeout = timeout + 1
-            If rs.Rows.Count > 0 And timeout <= 25 Then
+            If rs.Rows.Count > 0 Then
                 Timer1.Stop()
                 ProgressBar1.Dispose()
                 ProgressBar1.Visible = False
@@ -61,7 +61,7 @@ Public Class paymentFrm
                 Res = JsonConvert.SerializeObject(sres, Newtonsoft.Json.Formatting.Indented)
                 Me.Close()
             ElseIf timeout > 25 Then
-                Dim reqUrlc = "http://pos-payment-qa.example/payments/mpesa/cancelTransaction"
+                Dim reqUrlc = "https://pos-payment-qa.example/payments/mpesa/cancelTransaction"
                 Dim CnclRes As String
 
 
@@ -153,7 +153,7 @@ Public Class paymentFrm
             initializeConnectionObject(PrdName)
 
             connection = New classConnection(PrdName)
-            Dim rquestUrl = "http://pos-payment-qa.example/payments/mpesa/requestTransaction"
+            Dim rquestUrl = "https://pos-payment-qa.example/payments/mpesa/requestTransaction"
             dtb = connection.GetDataTable("select MSM_CUSTOMERID from med_shop_mast", Nothing)
             Dim Accountdet As String = dtb.Rows(0)(0)
             Dim mobileNo As String = phText.Text
@@ -170,18 +170,19 @@ Public Class paymentFrm
             dtb = connection.GetDataTable("select MPID_AUTH_TOKEN from mpesa_intg_dtl where MPID_COUNTER_NAME = '" & SqlText(cntrName) & "'", Nothing)
             authToken = dtb.Rows(0)("MPID_AUTH_TOKEN")
             Dim res1 = WRequest(rquestUrl, load1.ToString(), authToken, "")
-            Dim jObj As JObject = JObject.Parse(res1)
-            Dim resConten As JObject = JObject.Parse(jObj.SelectToken("transaction_dtl").ToString())
-            'req success -> request gone success to mpesa
-            'req failed -> some error on request to mpesa
-            'if res is success
             If res1 Is Nothing Then
                 resObj("status") = "failed"
                 resObj("message") = "payment failed"
 
                 Res = resObj.ToString()
+                Me.Close()
                 Return
             End If
+            Dim jObj As JObject = JObject.Parse(res1)
+            Dim resConten As JObject = JObject.Parse(jObj.SelectToken("transaction_dtl").ToString())
+            'req success -> request gone success to mpesa
+            'req failed -> some error on request to mpesa
+            'if res is success
             If jObj.SelectToken("code").ToString() = "0" Then
                 ns_id = resConten.SelectToken("id").ToString()
                 Txnstatus = resConten.SelectToken("transaction_status")
@@ -222,13 +223,20 @@ Public Class paymentFrm
         Dim ds As DataTable = New DataTable
 
         If ProgressBar1.Visible And Not Button1.Visible Then
-            Dim reqUrlc = "http://pos-payment-qa.example/payments/mpesa/cancelTransaction"
+            Dim reqUrlc = "https://pos-payment-qa.example/payments/mpesa/cancelTransaction"
             Dim connection As classConnection
             Dim CnclRes As String
 
             connection = New classConnection(PrdName)
             ds = connection.GetDataTable("select MPQ_NS_ID from MPESA_PROCESS_QUEUE where MPQ_STATUS = 'pending' and MPQ_MOBILE_NO = '" & SqlText(phText.Text) & "'", Nothing)
+            ' No request pending: the gateway's callback has come, and the next tick takes it.
+            If ds.Rows.Count = 0 Then
+                Return
+            End If
             CnclRes = WRequest(reqUrlc & "/" & ds.Rows(0)(0), "", authToken, "DELETE")
+            If CnclRes = Nothing Then
+                Return
+            End If
             Dim CnclRes_Obj As JObject = JObject.Parse(CnclRes)
 
             If CnclRes.ToLower.Contains("validation approved") Then

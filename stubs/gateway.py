@@ -1,21 +1,29 @@
 #!/usr/bin/env python3
-"""Stand-in for the M-Pesa payment gateway (pos-payment-qa.example), reached through the
-http_proxy setting so that the library's URLs stay as they are. It knows one merchant, given at
-its start, registers the merchant's tills, takes payment requests and cancels pending ones, with
-its callback for each (MPQ_STATUS CANCELLED). It also stands in for the customer's phone:
-POST http://127.0.0.1:PORT/phone/approve?msisdn=NUMBER approves that number's pending request
-and delivers the gateway's callback (after &delay=SECONDS, 0 by default) into
+"""Stand-in for the M-Pesa payment gateway (https://pos-payment-qa.example), reached through the
+http_proxy setting so that the library's URLs stay as they are: the library's CONNECT through it
+ends here, and the gateway answers inside that tunnel over TLS, with a certificate for its host
+name that it makes once (openssl) in the temporary folder and puts in this user's store of
+certificates that Mono trusts. Plain http to the gateway is refused. It knows one
+merchant, given at its start, registers the merchant's tills, takes payment requests and cancels
+pending ones, with its callback for each (MPQ_STATUS CANCELLED). It also stands in for the
+customer's phone: POST http://127.0.0.1:PORT/phone/approve?msisdn=NUMBER approves that number's
+pending request and delivers the gateway's callback (after &delay=SECONDS, 0 by default) into
 MPESA_PROCESS_QUEUE of the POS database (the SQL Server stand-in's SQLite file). Its tokens and
 requests live as long as it runs.
 Usage: gateway.py PORT POS_DATABASE_FILE MERCHANT_ID SP_ID SP_PASSWORD"""
 import base64
 import hashlib
 import json
+import os
 import random
 import re
+import shutil
 import sqlite3
+import ssl
 import string
+import subprocess
 import sys
+import tempfile
 import threading
 import uuid
 from http.server import BaseHTTPRequestHandler, ThreadingHTTPServer
@@ -25,6 +33,24 @@ PORT, DATABASE, MERCHANT_ID, SP_ID, SP_PASSWORD = sys.argv[1:6]
 tokens = {}        # auth token -> customer_id
 transactions = {}  # id -> request, with its status: pending, approved, cancelled
 lock = threading.Lock()
+HOST = 'pos-payment-qa.example'
+CERT, KEY = (os.path.join(tempfile.gettempdir(), 'mpesa-gateway-standin.' + end) for end in ('crt', 'key'))
+
+
+def tls():
+    if not (os.path.exists(CERT) and os.path.exists(KEY)):
+        subprocess.run(['openssl', 'req', '-x509', '-newkey', 'rsa:2048', '-nodes', '-days', '3650', '-keyout', KEY,
+                        '-out', CERT, '-subj', '/CN=' + HOST, '-addext', 'subjectAltName=DNS:' + HOST,
+                        '-addext', 'basicConstraints=critical,CA:FALSE'], check=True, capture_output=True)
+    # Mono's TLS trusts the certificates of this user's store that stand under their subject hash.
+    name = subprocess.run(['openssl', 'x509', '-hash', '-noout', '-in', CERT], check=True, capture_output=True,
+                          text=True).stdout.strip()
+    store = os.path.join(os.path.expanduser('~'), '.config', '.mono', 'new-certs', 'Trust')
+    os.makedirs(store, exist_ok=True)
+    shutil.copyfile(CERT, os.path.join(store, name + '.0'))
+    context = ssl.SSLContext(ssl.PROTOCOL_TLS_SERVER)
+    context.load_cert_chain(CERT, KEY)
+    return context
 
 
 def register(body):
@@ -32,7 +58,7 @@ def register(body):
     expected = base64.b64encode(hashlib.sha256((SP_ID + SP_PASSWORD + stamp).encode()).digest()).decode()
     if body.get('organization_short_code') != MERCHANT_ID or body.get('sp_id') != SP_ID \
             or body.get('sp_password') != expected:
-        return {'code': '1', 'message': 'Invalid merchant credentials', 'till_names': []}
+        return {'code': '1', 'message': 'Invalid merchant credentials'}
     tills = []
     for till in body.get('till_name') or []:
         issued = uuid.uuid4().hex
@@ -101,11 +127,20 @@ class Gateway(BaseHTTPRequestHandler):
         self.end_headers()
         self.wfile.write(data)
 
+    def do_CONNECT(self):
+        self.send_response(200)
+        self.end_headers()
+        self.connection = self.server.tls.wrap_socket(self.connection, server_side=True)
+        self.rfile, self.wfile = self.connection.makefile('rb'), self.connection.makefile('wb')
+        self.close_connection = False
+
     def route(self):
         url = urlsplit(self.path)
         length = int(self.headers.get('Content-Length') or 0)
         text = self.rfile.read(length).decode() if length else ''
         token = self.headers.get('X-Mpesa-AuthToken') or ''
+        if url.path.startswith('/payments/') and not isinstance(self.connection, ssl.SSLSocket):
+            return self.answer(403, {'msg': 'The gateway answers over https only'})
         with lock:
             if self.command == 'POST' and url.path == '/payments/mpesa/register':
                 return self.answer(200, register(json.loads(text)))
@@ -122,4 +157,6 @@ class Gateway(BaseHTTPRequestHandler):
 
 
 if __name__ == '__main__':
-    ThreadingHTTPServer(('127.0.0.1', int(PORT)), Gateway).serve_forever()
+    server = ThreadingHTTPServer(('127.0.0.1', int(PORT)), Gateway)
+    server.tls = tls()
+    server.serve_forever()

@@ -126,5 +126,9 @@ Public Class JobTests
         End Try
         Assert.Contains("no such table: mpesa_intg_dtl", IO.File.ReadAllText(log))
         Assert.Contains(session.Messages, Function(m) m.Contains("no such table: mpesa_intg_dtl"))
+
+        ' A request cut short: the parser's message quotes the missing delimiter, ".
+        Dim truncated = PosFixture.Payment("TILL1", "50").Substring(0, 20)
+        Assert.Equal("failed", JObject.Parse(New PosSession().Run(Function(p) p.PerformTransaction(truncated)))("status").ToString())
     End Sub
 End Class

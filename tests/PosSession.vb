@@ -4,7 +4,7 @@
 Public Class PosSession
     Public ReadOnly Messages As New List(Of String)
     ReadOnly steps As New Queue(Of KeyValuePair(Of String, Action(Of Form)))
-    Dim acting As Boolean
+    Dim acting As Boolean, failed As Exception
 
     Public Function Expect(screen As String, act As Action(Of Form)) As PosSession
         steps.Enqueue(New KeyValuePair(Of String, Action(Of Form))(screen, act))
@@ -23,7 +23,9 @@ Public Class PosSession
             End Sub)
         pos.SetApartmentState(Threading.ApartmentState.STA)
         pos.Start()
-        Assert.True(pos.Join(TimeSpan.FromSeconds(60)), "the call did not return")
+        Dim returned = pos.Join(TimeSpan.FromSeconds(60))
+        If failed IsNot Nothing Then Throw New Exception("a step failed", failed)
+        Assert.True(returned, "the call did not return")
         Assert.True(steps.Count = 0, result & String.Join(" | ", Messages))
         Return result
     End Function
@@ -35,12 +37,17 @@ Public Class PosSession
             Messages.Add(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box))
             box.Close()
         ElseIf Not acting AndAlso steps.Count > 0 AndAlso open.Any(Function(f) f.Name = steps.Peek().Key) Then
-            ' Posted, not called, so that a message box it opens is closed by the next tick.
+            ' Posted, not called, so that a message box it opens is closed by the next tick. What it
+            ' throws, as a click's handler that fails, fails the call.
             Dim [step] = steps.Dequeue()
             Dim screen = open.Last(Function(f) f.Name = [step].Key)
             acting = True
             screen.BeginInvoke(New Action(Sub()
-                                              [step].Value.Invoke(screen)
+                                              Try
+                                                  [step].Value.Invoke(screen)
+                                              Catch ex As Exception
+                                                  failed = ex
+                                              End Try
                                               acting = False
                                           End Sub))
         End If
