@@ -107,7 +107,9 @@ Public Class paymentFrm
                 End If
             End If
         Catch ex As Exception
+            Timer1.Stop()
             WriteErrorLog(ex.Message, False, "paymentFrm", "", True)
+            Me.Close()
         End Try
 
     End Sub
