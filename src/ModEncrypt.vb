@@ -9,7 +9,7 @@ Module ModEncrypt
     Public patchvalue As Integer
     Public Clssublic
 
-    Public Function fndecript(ByVal strtext As String, Optional ByVal strpwd As String = "lambent")
+    Public Function fndecrypt(ByVal strtext As String, Optional ByVal strpwd As String = "lambent")
         Dim i As Integer
         Dim intasc As Integer
         Dim strresult As String = ""
@@ -27,7 +27,7 @@ Module ModEncrypt
             strresult = strtext
         End If
 
-        fndecript = strresult
+        fndecrypt = strresult
     End Function
 
     'Function for Encryption

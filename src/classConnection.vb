@@ -38,7 +38,7 @@ Class classConnection
             Dim SQLCOM
             ' The provider is chosen again on every call by decrypting the "sqltype" setting.
             ' "localdb", in any case, selects OleDb and any other value selects SqlClient.
-            If fndecript(getLocalData("sqltype", "LOCAL")).ToString.ToLower = "localdb" Then
+            If fndecrypt(getLocalData("sqltype", "LOCAL")).ToString.ToLower = "localdb" Then
                 SQLCOM = New OleDbCommand(strQry, SQLCONN)
             Else
                 SQLCOM = New SqlCommand(strQry, SQLCONN)
@@ -75,7 +75,7 @@ Class classConnection
         Try
             If SQLCONN.State = ConnectionState.Closed Then SQLCONN.Open()
             Dim SQLCOM
-            If fndecript(getLocalData("sqltype", "LOCAL")).ToString.ToLower = "localdb" Then
+            If fndecrypt(getLocalData("sqltype", "LOCAL")).ToString.ToLower = "localdb" Then
                 SQLCOM = New OleDbCommand(strQry, SQLCONN)
             Else
                 SQLCOM = New SqlCommand(strQry, SQLCONN)
@@ -103,7 +103,7 @@ Class classConnection
         Try
             If SQLCONN.State = ConnectionState.Closed Then SQLCONN.Open()
             Dim SQLCOM
-            If fndecript(getLocalData("sqltype", "LOCAL")).ToString.ToLower = "localdb" Then
+            If fndecrypt(getLocalData("sqltype", "LOCAL")).ToString.ToLower = "localdb" Then
                 SQLCOM = New OleDbCommand(strQry, SQLCONN)
             Else
                 SQLCOM = New SqlCommand(strQry, SQLCONN)
@@ -144,7 +144,7 @@ Class classConnection
         Dim SQLCMD As Object
         Dim SQLDA As Object = Nothing
         Try
-            If fndecript(getLocalData("sqltype", "LOCAL")).ToString.ToLower = "localdb" Then
+            If fndecrypt(getLocalData("sqltype", "LOCAL")).ToString.ToLower = "localdb" Then
                 If SQLCONN.State = ConnectionState.Closed Then
                     SQLCONN.Open()
                 End If
@@ -179,7 +179,7 @@ Class classConnection
         Try
             If SQLCONN.State = ConnectionState.Closed Then SQLCONN.Open()
             Dim SQLCOM
-            If fndecript(getLocalData("sqltype", "LOCAL")).ToString.ToLower = "localdb" Then
+            If fndecrypt(getLocalData("sqltype", "LOCAL")).ToString.ToLower = "localdb" Then
                 SQLCOM = New OleDbCommand("", SQLCONN)
             Else
                 SQLCOM = New SqlCommand()
@@ -317,7 +317,7 @@ Class classConnection
     ''' </summary>
     Function getCommand() As Object
         Dim SQLCMD As Object
-        If fndecript(getLocalData("sqltype", "LOCAL")).ToString.ToLower = "localdb" Then
+        If fndecrypt(getLocalData("sqltype", "LOCAL")).ToString.ToLower = "localdb" Then
             SQLCMD = New OleDbCommand
         Else
             SQLCMD = New SqlCommand

@@ -107,12 +107,12 @@ Module common_connection
         If Not regkey Is Nothing Then regkey.Close()
 
         If IO.File.Exists(iniPath) Then
-            sql_username = fndecript(readIniValue(iniPath, "LOCAL", "username"))
-            sql_password = fndecript(readIniValue(iniPath, "LOCAL", "password"))
-            sql_datasource_name = fndecript(readIniValue(iniPath, "LOCAL", "datasourcename"))
-            sql_type = fndecript(readIniValue(iniPath, "LOCAL", "sqltype"))
-            installation_type = fndecript(readIniValue(iniPath, "LOCAL", "instype"))
-            Client_datasource_name = fndecript(readIniValue(iniPath, "LOCAL", "clientdatasourcename"))
+            sql_username = fndecrypt(readIniValue(iniPath, "LOCAL", "username"))
+            sql_password = fndecrypt(readIniValue(iniPath, "LOCAL", "password"))
+            sql_datasource_name = fndecrypt(readIniValue(iniPath, "LOCAL", "datasourcename"))
+            sql_type = fndecrypt(readIniValue(iniPath, "LOCAL", "sqltype"))
+            installation_type = fndecrypt(readIniValue(iniPath, "LOCAL", "instype"))
+            Client_datasource_name = fndecrypt(readIniValue(iniPath, "LOCAL", "clientdatasourcename"))
             initializeConnectionObject = True
         Else
             MsgBox("Product license information not available!")

@@ -110,7 +110,7 @@ Public Class RuleTests
     <Fact>
     Public Sub SettingsDecipherToWhatThePosWrote()
         Dim ini = IO.Path.Combine(PosFixture.Stubs, "pos", "localdata.ini").Replace("/", "\")
-        Dim read = Function(key As String) ModEncrypt.fndecript(common_connection.readIniValue(ini, "LOCAL", key)).ToString()
+        Dim read = Function(key As String) ModEncrypt.fndecrypt(common_connection.readIniValue(ini, "LOCAL", key)).ToString()
         Assert.Equal({"sa", "Pos@2026", "127.0.0.1,14330", "sqlserver", "server", "127.0.0.1,14330"},
                      {"username", "password", "datasourcename", "sqltype", "instype", "clientdatasourcename"}.Select(read))
         Assert.Equal("", read("missing"))
