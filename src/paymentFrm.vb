@@ -17,7 +17,7 @@ Public Class paymentFrm
         Try
             Dim connection As classConnection = New classConnection(PrdName)
 
-            Dim TxnIdllf As String
+            Dim requestTxnId As String
             ProgressBar1.Increment(5)
             If ProgressBar1.Value = 100 Then
                 ProgressBar1.Value = 0
@@ -38,8 +38,8 @@ Public Class paymentFrm
                                                       "MDTH_TRAN_AMOUNT,MDTH_TRAN_STATUS,MDTH_TRAN_RESPONSE,MDTH_POS_TRAN_STATUS,MDTH_RESPONSE_ID) values(" &
                                                       "1003,'" & SqlText(cntrName) & "','" & DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") & "','MPESA','" & SqlText(TxnId) & "','" & SqlText(RefNo) & "','" &
                                                       "" & SqlText(Amount) & "',1,'" & SqlText(jsonRes) & "','P',1)", True)
-                TxnIdllf = "req_" & TxnId
-                connection.ExecuteQryUHE("update MED_DIGITAL_TRAN_HISTORY set MDTH_TXNID = '" & SqlText(TxnIdllf) & "' where MDTH_TXNID = 'request' and MDTH_CTR_CODE = '" & SqlText(cntrName) & "'", True)
+                requestTxnId = "req_" & TxnId
+                connection.ExecuteQryUHE("update MED_DIGITAL_TRAN_HISTORY set MDTH_TXNID = '" & SqlText(requestTxnId) & "' where MDTH_TXNID = 'request' and MDTH_CTR_CODE = '" & SqlText(cntrName) & "'", True)
 
 
                 Dim sres As ResponseToPOS = New ResponseToPOS()
@@ -61,12 +61,12 @@ Public Class paymentFrm
                 Res = JsonConvert.SerializeObject(sres, Newtonsoft.Json.Formatting.Indented)
                 Me.Close()
             ElseIf timeout > 25 Then
-                Dim reqUrlc = "https://pos-payment-qa.example/payments/mpesa/cancelTransaction"
+                Dim cancelUrl = "https://pos-payment-qa.example/payments/mpesa/cancelTransaction"
                 Dim CnclRes As String
 
 
                 rs = connection.GetDataTable("select MPQ_NS_ID from MPESA_PROCESS_QUEUE where MPQ_STATUS = 'pending' and MPQ_MOBILE_NO = '" & SqlText(phText.Text) & "'", Nothing)
-                CnclRes = WRequest(reqUrlc & "/" & rs.Rows(0)(0).ToString(), "", authToken, "DELETE")
+                CnclRes = WRequest(cancelUrl & "/" & rs.Rows(0)(0).ToString(), "", authToken, "DELETE")
                 If CnclRes = Nothing Then
                     Return
                 End If
@@ -126,9 +126,6 @@ Public Class paymentFrm
 
 
     Sub initTimer()
-        Dim dt As DataTable = New DataTable
-
-
         ProgressBar1.Visible = True
         Button2.Visible = True
 
@@ -137,7 +134,7 @@ Public Class paymentFrm
 
         conn = New classConnection(PrdName)
 
-        Dim jiomedkeytab As String = conn.GetDataTable("select * from MPESA_INTG_DTL", Nothing).Rows(0)(1).ToString()
+        Dim busCode As String = conn.GetDataTable("select * from MPESA_INTG_DTL", Nothing).Rows(0)(1).ToString()
 
         Dim customerId As String = conn.GetDataTable("select MSM_CUSTOMERID from med_shop_mast", Nothing).Rows(0)(0).ToString()
 
@@ -155,23 +152,23 @@ Public Class paymentFrm
             initializeConnectionObject(PrdName)
 
             connection = New classConnection(PrdName)
-            Dim rquestUrl = "https://pos-payment-qa.example/payments/mpesa/requestTransaction"
+            Dim requestUrl = "https://pos-payment-qa.example/payments/mpesa/requestTransaction"
             dtb = connection.GetDataTable("select MSM_CUSTOMERID from med_shop_mast", Nothing)
-            Dim Accountdet As String = dtb.Rows(0)(0)
+            Dim customerId As String = dtb.Rows(0)(0)
             Dim mobileNo As String = phText.Text
             Dim tran_amount As String = amountText.Text
             Dim Txnstatus As String
 
-            Dim load1 As JObject = New JObject()
+            Dim payload As JObject = New JObject()
 
-            load1("customer_id") = Accountdet
-            load1("msisdn") = mobileNo
-            load1("till_name") = "SERVE"
-            load1("trans_amount") = tran_amount
+            payload("customer_id") = customerId
+            payload("msisdn") = mobileNo
+            payload("till_name") = "SERVE"
+            payload("trans_amount") = tran_amount
             dtb.Rows.Clear()
             dtb = connection.GetDataTable("select MPID_AUTH_TOKEN from mpesa_intg_dtl where MPID_COUNTER_NAME = '" & SqlText(cntrName) & "'", Nothing)
             authToken = dtb.Rows(0)("MPID_AUTH_TOKEN")
-            Dim res1 = WRequest(rquestUrl, load1.ToString(), authToken, "")
+            Dim res1 = WRequest(requestUrl, payload.ToString(), authToken, "")
             If res1 Is Nothing Then
                 resObj("status") = "failed"
                 resObj("message") = "payment failed"
@@ -181,14 +178,14 @@ Public Class paymentFrm
                 Return
             End If
             Dim jObj As JObject = JObject.Parse(res1)
-            Dim resConten As JObject = JObject.Parse(jObj.SelectToken("transaction_dtl").ToString())
+            Dim resContent As JObject = JObject.Parse(jObj.SelectToken("transaction_dtl").ToString())
             'req success -> request gone success to mpesa
             'req failed -> some error on request to mpesa
             'if res is success
             If jObj.SelectToken("code").ToString() = "0" Then
-                ns_id = resConten.SelectToken("id").ToString()
-                Txnstatus = resConten.SelectToken("transaction_status")
-                mobileNo = resConten.SelectToken("msisdn")
+                ns_id = resContent.SelectToken("id").ToString()
+                Txnstatus = resContent.SelectToken("transaction_status")
+                mobileNo = resContent.SelectToken("msisdn")
                 connection.ExecuteQryUHE("insert into MPESA_PROCESS_QUEUE values('" & SqlText(ns_id) & "','" & SqlText(mobileNo) & "','','" & SqlText(Txnstatus) & "')", True)
 
                 phLbl.Visible = False
@@ -204,7 +201,7 @@ Public Class paymentFrm
 
             Else
                 resObj("status") = "failed"
-                resObj("message") = resConten.SelectToken("message").ToString()
+                resObj("message") = resContent.SelectToken("message").ToString()
                 Res = resObj.ToString()
                 Me.Close()
                 Return
@@ -225,7 +222,7 @@ Public Class paymentFrm
         Dim ds As DataTable = New DataTable
 
         If ProgressBar1.Visible And Not Button1.Visible Then
-            Dim reqUrlc = "https://pos-payment-qa.example/payments/mpesa/cancelTransaction"
+            Dim cancelUrl = "https://pos-payment-qa.example/payments/mpesa/cancelTransaction"
             Dim connection As classConnection
             Dim CnclRes As String
 
@@ -235,7 +232,7 @@ Public Class paymentFrm
             If ds.Rows.Count = 0 Then
                 Return
             End If
-            CnclRes = WRequest(reqUrlc & "/" & ds.Rows(0)(0), "", authToken, "DELETE")
+            CnclRes = WRequest(cancelUrl & "/" & ds.Rows(0)(0), "", authToken, "DELETE")
             If CnclRes = Nothing Then
                 Return
             End If
