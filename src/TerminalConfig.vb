@@ -7,7 +7,7 @@ Public Class TerminalConfig
         Dim user As New ArrayList
         modApplicationPropertyInit_dotNet.InitApplicationPrep(commonFn.PrdName)
         common_connection.initializeConnectionObject(commonFn.PrdName)
-        Dim str1 As String
+        Dim authToken As String
         Try
             Dim mId As String = txtMID.Text
             Dim spid As String = txtSPID.Text
@@ -24,9 +24,7 @@ Public Class TerminalConfig
             dtRes = constring.GetDataTable("select MSM_CUSTOMERID from med_shop_mast", Nothing)
             Dim mpesaRegisterObj As New Merchant(dtRes.Rows(0)(0).ToString(), "EvveVo", mId, ts, "", spid, sha, user)
             Dim jsonBody As New JObject
-            Dim outer As New JObject
-            Dim inner As New JObject
-            outer = JObject.FromObject(mpesaRegisterObj)
+            Dim outer As JObject = JObject.FromObject(mpesaRegisterObj)
 
             Dim functionUrl As String = "https://pos-payment-qa.example/payments/mpesa/register"
             Dim constring1 As New classConnection(commonFn.PrdName)
@@ -41,33 +39,31 @@ Public Class TerminalConfig
                 Me.Close()
                 Return
             End If
-            Dim response As JObject = Nothing
-            response = JObject.Parse(responseStr)
-            Dim terminal As JArray = Nothing
-            terminal = JArray.Parse(If(response.SelectToken("till_names"), New JArray).ToString)
+            Dim response As JObject = JObject.Parse(responseStr)
+            Dim terminal As JArray = JArray.Parse(If(response.SelectToken("till_names"), New JArray).ToString)
 
             dtRes.Rows.Clear()
             dtRes = constring.GetDataTable("select MPID_COUNTER_NAME as user_name from mpesa_intg_dtl", Nothing)
 
             If CStr(response.SelectToken("code")) = "0" Then
                 For i = 0 To terminal.Count - 1
-                    Dim object1 = terminal(i)
-                    If object1("till_name").ToString.ToUpper = commonFn.cntrName.ToUpper Then
-                        str1 = object1("auth_token").ToString
+                    Dim till = terminal(i)
+                    If till("till_name").ToString.ToUpper = commonFn.cntrName.ToUpper Then
+                        authToken = till("auth_token").ToString
                     End If
 
-                    If (From s In dtRes Select New With {.Name = s.Field(Of String)("user_name")}).Any(Function(s) UCase(s.Name) = object1("till_name").ToString.ToUpper) And object1("till_name").ToString.ToUpper <> commonFn.cntrName.ToUpper Then
-                        constring1.ExecuteQryUHE("update MPESA_INTG_DTL set MPID_AUTH_TOKEN = '" + SqlText(object1("auth_token").ToString) + "' where MPID_COUNTER_NAME = '" + SqlText(object1("till_name").ToString) + "'", True)
+                    If (From s In dtRes Select New With {.Name = s.Field(Of String)("user_name")}).Any(Function(s) UCase(s.Name) = till("till_name").ToString.ToUpper) And till("till_name").ToString.ToUpper <> commonFn.cntrName.ToUpper Then
+                        constring1.ExecuteQryUHE("update MPESA_INTG_DTL set MPID_AUTH_TOKEN = '" + SqlText(till("auth_token").ToString) + "' where MPID_COUNTER_NAME = '" + SqlText(till("till_name").ToString) + "'", True)
                     Else
-                        If (object1("till_name").ToString.ToUpper <> commonFn.cntrName.ToUpper) Then
-                            constring1.ExecuteQryUHE("insert into MPESA_INTG_DTL(MPID_MACID,MPID_BUS_CODE,MPID_SPID,MPID_SPPWD,MPID_HASH_PWD,MPID_COUNTER_NAME,MPID_AUTH_TOKEN) values('','" + SqlText(mId) + "','" + SqlText(spid) + "','" + SqlText(sppwd) + "','" + SqlText(sha) + "','" + SqlText(object1("till_name").ToString) + "','" + SqlText(object1("auth_token").ToString) + "')", True)
+                        If (till("till_name").ToString.ToUpper <> commonFn.cntrName.ToUpper) Then
+                            constring1.ExecuteQryUHE("insert into MPESA_INTG_DTL(MPID_MACID,MPID_BUS_CODE,MPID_SPID,MPID_SPPWD,MPID_HASH_PWD,MPID_COUNTER_NAME,MPID_AUTH_TOKEN) values('','" + SqlText(mId) + "','" + SqlText(spid) + "','" + SqlText(sppwd) + "','" + SqlText(sha) + "','" + SqlText(till("till_name").ToString) + "','" + SqlText(till("auth_token").ToString) + "')", True)
                         End If
                     End If
                 Next
                 jsonBody("status") = "success"
                 jsonBody("message") = "Configuration Successful!"
                 commonFn.Res = jsonBody.ToString
-                constring1.ExecuteQryUHE("update mpesa_intg_dtl set MPID_BUS_CODE = '" + SqlText(mId) + "', MPID_SPID = '" + SqlText(spid) + "', MPID_SPPWD = '" + SqlText(sppwd) + "', MPID_TS = '" + SqlText(ts) + "', MPID_HASH_PWD = '" + SqlText(sha) + "',MPID_AUTH_TOKEN='" + SqlText(str1) + "' where MPID_COUNTER_NAME = '" + SqlText(commonFn.cntrName) + "'", True)
+                constring1.ExecuteQryUHE("update mpesa_intg_dtl set MPID_BUS_CODE = '" + SqlText(mId) + "', MPID_SPID = '" + SqlText(spid) + "', MPID_SPPWD = '" + SqlText(sppwd) + "', MPID_TS = '" + SqlText(ts) + "', MPID_HASH_PWD = '" + SqlText(sha) + "',MPID_AUTH_TOKEN='" + SqlText(authToken) + "' where MPID_COUNTER_NAME = '" + SqlText(commonFn.cntrName) + "'", True)
             Else
                 jsonBody("status") = "failed"
                 jsonBody("message") = "Configuration Failed!"
