@@ -10,10 +10,10 @@ Module ErrorHandler
                              Optional ByVal stoprun As Boolean = False)
         Try
             Res = "{""status"":""failed"",""message"":" & Newtonsoft.Json.JsonConvert.ToString(Formname & " : " & Msg) & "}"
-            Dim strPath As String = System.Reflection.Assembly.GetExecutingAssembly.GetName.Name
+            Dim assemblyName As String = System.Reflection.Assembly.GetExecutingAssembly.GetName.Name
             Dim logPath As String
             Using regKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Evvevo", True)
-                logPath = regKey.GetValue("RPOS7PATH") & "\Binn\mpesa\logs\" & strPath & "_log.txt"
+                logPath = regKey.GetValue("RPOS7PATH") & "\Binn\mpesa\logs\" & assemblyName & "_log.txt"
             End Using
             Dim _info As New System.IO.FileInfo(logPath)
             _info.Directory.Create()
@@ -34,8 +34,8 @@ Module ErrorHandler
             If isError Then
                 If IO.File.Exists(Application.StartupPath & "\showAlert.exe") Then
                     Msg = """" & Msg & """"
-                    strPath = """" & strPath & """"
-                    Shell("""" & Application.StartupPath & "\showAlert.exe"" " & Msg & " " & strPath & " 1 1", AppWinStyle.MinimizedFocus)
+                    assemblyName = """" & assemblyName & """"
+                    Shell("""" & Application.StartupPath & "\showAlert.exe"" " & Msg & " " & assemblyName & " 1 1", AppWinStyle.MinimizedFocus)
                 End If
             End If
 

@@ -185,8 +185,6 @@ Class classConnection
                 SQLCOM = New SqlCommand()
                 SQLCOM.Connection = SQLCONN
             End If
-            Dim sqlspcmd As New SqlCommand
-
             SQLCOM.CommandType = CommandType.StoredProcedure
             SQLCOM.CommandText = Spname
             SQLCOM.CommandTimeout = commandTimeout

@@ -41,7 +41,6 @@ Module modApplicationPropertyInit_dotNet
     ''' </summary>
     Private prodpath As String = AppDomain.CurrentDomain.BaseDirectory.Substring(0, AppDomain.CurrentDomain.BaseDirectory.Length - 5)
     Public Sub InitApplicationPrep(propProdName As Object)
-        Dim companyname As String = Trim(FileVersionInfo.GetVersionInfo(Reflection.Assembly.GetExecutingAssembly().Location).CompanyName)
         Select Case propProdName
             Case Is = "RPOS7"
                 objAP = CreateObject("RPOS7.ApplicationProperty")
@@ -128,11 +127,11 @@ Public Class mpesaIntegrationClass
 
         Try
 
-            Dim res = JObject.Parse(jsonIp)
+            Dim request = JObject.Parse(jsonIp)
             commonFn.init(jsonIp)
             Dim conc As classConnection
             ' Only "wallet" transactions do anything; any other type returns an empty result.
-            If res.SelectToken("TxnType") = "wallet" Then
+            If request.SelectToken("TxnType") = "wallet" Then
                 ' The flags are compared as lowercase strings. Only a non-server counter running
                 ' offline opens the connection with True.
                 If commonFn.IsServer = "false" And commonFn.IsOffline = "true" Then
@@ -154,7 +153,7 @@ Public Class mpesaIntegrationClass
                     End If
                 End If
                 Dim pmtfrm As New paymentFrm
-                pmtfrm.amountText.Text = res.SelectToken("Amount")
+                pmtfrm.amountText.Text = request.SelectToken("Amount")
                 ' The till sets the amount and it is locked, so the payment screen cannot change
                 ' it.
                 pmtfrm.amountText.Enabled = False
@@ -204,8 +203,7 @@ Public Class mpesaIntegrationClass
                 conc.ExecuteQryUHE("delete from mpesa_intg_dtl", True)
 
             End If
-            Dim dt As New DataTable
-            dt = conc.GetDataTable("select * from sys.tables where name = 'MPESA_INTG_DTL'", Nothing)
+            Dim dt As DataTable = conc.GetDataTable("select * from sys.tables where name = 'MPESA_INTG_DTL'", Nothing)
 
             Dim connCheck As classConnection
 
@@ -215,8 +213,7 @@ Public Class mpesaIntegrationClass
                 connCheck = New classConnection(commonFn.PrdName)
             End If
 
-            Dim dtQuery As New DataTable
-            dtQuery = connCheck.GetDataTable("select * from mpesa_intg_dtl", Nothing)
+            Dim dtQuery As DataTable = connCheck.GetDataTable("select * from mpesa_intg_dtl", Nothing)
 
             ' Setup runs here on first use or after a config edit.
             If dtQuery.Rows.Count = 0 Then

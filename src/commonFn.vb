@@ -41,30 +41,25 @@ Module commonFn
     Public ns_id As String
 
     Function IsInternetOn() As Boolean
-        Dim Description As Integer
-        If InternetGetConnectedState(Description, 0) = 1 Then
+        Dim flags As Integer
+        If InternetGetConnectedState(flags, 0) = 1 Then
             IsInternetOn = True
         Else
             IsInternetOn = False
         End If
     End Function
 
-    Public Sub init(ByVal ip As String)
-        Dim obj = JObject.Parse(ip)
+    Public Sub init(ByVal jsonIp As String)
+        Dim obj = JObject.Parse(jsonIp)
 
+        Dim contact = obj.SelectToken("Contact").ToString()
 
-        Dim dt As New DataTable
-        Dim c = obj.SelectToken("Contact").ToString()
-
-        Dim jobj As New JArray
         mail = ""
         phno = ""
         cntrName = obj.SelectToken("CounterName").ToString()
         PrdName = obj.SelectToken("ProductName").ToString()
         IsServer = obj.SelectToken("IsServer").ToString().ToLower()
         IsOffline = obj.SelectToken("IsOffline").ToString().ToLower()
-        Dim d = DateTime.Now.ToString("yyyy/MM/dd")
-        Dim t = DateTime.Now.ToString("HH:mm:ss")
 
         Dim clsConn As classConnection
         Dim txnType As String = obj.SelectToken("TxnType").ToString()
@@ -79,7 +74,7 @@ Module commonFn
             clsConn = New classConnection(PrdName)
         End If
 
-        clsConn.ExecuteQryUHE("insert into MED_DIGITAL_TRAN_HISTORY(MDTH_VENDOR_CODE,MDTH_CTR_CODE,MDTH_TRAN_DATETIME,MDTH_PAY_TYPE,MDTH_TXNID,MDTH_REF_NO,MDTH_TRAN_AMOUNT,MDTH_TRAN_STATUS,MDTH_TRAN_RESPONSE,MDTH_POS_TRAN_STATUS,MDTH_RESPONSE_ID) values(1003,'" & Replace(cntrName, "'", "''") & "','" & DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") & "','" & Replace(txnType, "'", "''") & "','request','','" & Replace(amount, "'", "''") & "',1,'" & Replace(ip, "'", "''") & "','P',1)", True)
+        clsConn.ExecuteQryUHE("insert into MED_DIGITAL_TRAN_HISTORY(MDTH_VENDOR_CODE,MDTH_CTR_CODE,MDTH_TRAN_DATETIME,MDTH_PAY_TYPE,MDTH_TXNID,MDTH_REF_NO,MDTH_TRAN_AMOUNT,MDTH_TRAN_STATUS,MDTH_TRAN_RESPONSE,MDTH_POS_TRAN_STATUS,MDTH_RESPONSE_ID) values(1003,'" & Replace(cntrName, "'", "''") & "','" & DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") & "','" & Replace(txnType, "'", "''") & "','request','','" & Replace(amount, "'", "''") & "',1,'" & Replace(jsonIp, "'", "''") & "','P',1)", True)
 
 
 
@@ -87,7 +82,6 @@ Module commonFn
     End Sub
 
     Public Function EncryptSHA256Managed(ByVal ClearString As String) As String
-        Dim uEncode As New UnicodeEncoding()
         Dim bytClearString() As Byte = New UTF8Encoding().GetBytes(ClearString)
         Dim sha As New SHA256Managed()
         Dim bytHashedBytes() As Byte = sha.ComputeHash(bytClearString)
