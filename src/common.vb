@@ -42,11 +42,11 @@ Module modApplicationPropertyInit_dotNet
     Private prodpath As String = AppDomain.CurrentDomain.BaseDirectory.Substring(0, AppDomain.CurrentDomain.BaseDirectory.Length - 5)
     Public Sub InitApplicationPrep(propProdName As Object)
         Select Case propProdName
-            Case Is = "RPOS7"
+            Case "RPOS7"
                 objAP = CreateObject("RPOS7.ApplicationProperty")
-            Case Is = "RPOS6", "RPOS6.5", "RPOS"
+            Case "RPOS6", "RPOS6.5", "RPOS"
                 objAP = CreateObject("RPOS6.ApplicationProperty")
-            Case Is = "DE", "DE6"
+            Case "DE", "DE6"
                 objAP = CreateObject("DE.ApplicationProperty")
         End Select
     End Sub
